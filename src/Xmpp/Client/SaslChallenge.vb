@@ -1,0 +1,101 @@
+Namespace Xmpp.Client
+    ' This class represents a (DIGEST-MD5) challenge sent by the server during the authentication handshake.
+    Public Class SaslChallenge
+        Private ReadOnly _rawDecodedText As String
+
+        ' @see RFC 2831, 3.1. Digest-challenge
+        Private Shared ReadOnly _fields As New Dictionary(Of String, System.Reflection.FieldInfo)
+        Dim _algorithm As String
+        Dim _charset As String
+        Dim _nonce As String
+        ' optional
+        Dim _qop As String
+        Dim _realm As String
+
+        ''' <summary>
+        ''' Maps each private instance field, with its underscores trimmed, to its FieldInfo.
+        ''' Challenge attribute names must match these keys exactly, case included, so renaming a
+        ''' field changes what Parse accepts.
+        ''' </summary>
+        Shared Sub New()
+            For Each field As System.Reflection.FieldInfo In GetType(CylaTia.Services.XMPP.Xmpp.Client.SaslChallenge).GetFields(Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic)
+                Dim name As String = field.Name.Trim(New Char() {"_"c})
+                _fields(name) = field
+            Next
+        End Sub
+
+        ''' <summary>
+        ''' This constructor leaves RawDecodedText as Nothing.
+        ''' </summary>
+        Public Sub New(algorithm As String, charset As String, nonce As String, qop As String, realm As String)
+            _algorithm = algorithm
+            _charset = charset
+            _nonce = nonce
+            _qop = qop
+            _realm = realm
+
+        End Sub
+        Private Sub New(rawDecodedText As String)
+            _rawDecodedText = rawDecodedText
+
+            ' Each comma-separated item must be name=value. An unknown name or an item without "="
+            ' throws, and any text after a second "=" is dropped.
+            For Each item As String In rawDecodedText.Split(New Char() {","c})
+                Dim attr() As String = item.Split(New Char() {"="c})
+                Dim attrName As String = attr(0)
+
+                ' set the appropriate private field
+                _fields(attrName).SetValue(Me, attr(1).Trim(New Char() {""""c}))
+            Next
+
+        End Sub
+
+        Public ReadOnly Property Realm As String
+            Get
+                Return _realm
+            End Get
+        End Property
+
+        Public ReadOnly Property Nonce As String
+            Get
+                Return _nonce
+            End Get
+        End Property
+
+        Public ReadOnly Property Qop As String
+            Get
+                Return _qop
+            End Get
+        End Property
+
+        Public ReadOnly Property Charset As String
+            Get
+                Return _charset
+            End Get
+        End Property
+
+        Public ReadOnly Property Algorithm As String
+            Get
+                Return _algorithm
+            End Get
+        End Property
+
+        Public ReadOnly Property RawDecodedText As String
+            Get
+                Return _rawDecodedText
+            End Get
+        End Property
+
+        ''' <summary>
+        ''' Invalid Base64 throws FormatException. Bytes above 127 decode to "?" under ASCII.
+        ''' </summary>
+        Public Shared Function Parse(ByVal encodedChallenge As String) As SaslChallenge
+            ' convert input
+            Dim rawData As Byte() = Convert.FromBase64String(encodedChallenge)
+            Dim rawDecodedText As String = System.Text.Encoding.ASCII.GetString(rawData)
+
+            Return New SaslChallenge(rawDecodedText)
+        End Function
+    End Class
+
+End Namespace
