@@ -1,0 +1,7 @@
+''' <summary>
+''' Chat rooms keyed by lowercased node.
+''' </summary>
+Public Class XMPPChatRoomCollection
+    Inherits Dictionary(Of String, XMPPChatRoom)
+
+End Class
