@@ -63,16 +63,29 @@ Public Class XmppTestClient
     End Function
 
     ''' <summary>
-    ''' The service's answer to a PLAIN login: success or failure.
+    ''' The next SASL success or failure.
     ''' </summary>
-    Public Function LoginPlain(ByVal sLogin As String, ByVal sPassword As String) As String
-        Send(PlainAuth(sLogin, sPassword))
+    Public Function ReadSaslResult() As String
         Do
             Dim sAnswer As String = Read()
             If sAnswer.StartsWith("<success") OrElse sAnswer.StartsWith("<failure") Then
                 Return sAnswer
             End If
         Loop
+    End Function
+
+    Public Function LoginPlain(ByVal sLogin As String, ByVal sPassword As String) As String
+        Send(PlainAuth(sLogin, sPassword))
+        Return ReadSaslResult()
+    End Function
+
+    ''' <summary>
+    ''' The text of an element given as XML.
+    ''' </summary>
+    Public Shared Function TextOf(ByVal sElement As String) As String
+        Dim oDoc As New Xml.XmlDocument
+        oDoc.LoadXml(sElement)
+        Return oDoc.DocumentElement.InnerText
     End Function
 
     Public Shared Function BindRequest(ByVal sResource As String) As String
