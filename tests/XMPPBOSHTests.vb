@@ -1,0 +1,51 @@
+Imports CylaTia.Administration
+Imports Xunit
+
+Public Class XMPPBOSHTests
+
+    Private Shared Function SaslResult(ByVal oClient As BoshTestClient, ByVal sLogin As String, ByVal sPassword As String, Optional ByVal sRid As String = "1") As String
+        If oClient.Sid Is Nothing Then
+            oClient.Post("")
+        End If
+        Return oClient.Post(XmppTestClient.PlainAuth(sLogin, sPassword), " rid='" & sRid & "'").FirstChild.LocalName
+    End Function
+
+    <Fact>
+    Public Sub PlainLoginOverBoshBindsTheSessionStream()
+        BoshTestClient.Connect("romeo", "montague", "bosh")
+        Dim oStream As XMPPStream = XMPPStream.GetResourceStream("romeo@example.com/bosh")
+        Assert.True(oStream.bActAsSurrogateForDiscoveryResult)
+        Assert.Equal("failure", SaslResult(New BoshTestClient, "romeo", "wrong"))
+    End Sub
+
+    <Theory>
+    <InlineData("7", "success")>
+    <InlineData("8", "failure")>
+    Public Sub PreBindSessionFileLogsInBySessionAndRid(ByVal sRid As String, ByVal sResult As String)
+        Dim sSid As String = "prebind" & sRid
+        Dim sFolder As String = modConfig.GetMailConfigDirectory("") & "\Auth\Chat\Sessions"
+        IO.Directory.CreateDirectory(sFolder)
+        IO.File.WriteAllText(sFolder & "\" & sSid & ".xml", "<session><credentials><credential type='pre' sid='" & sSid &
+            "' rid='7' mailbox='romeo' postoffice='example.com' jid='romeo@example.com'/></credentials></session>")
+        Assert.Equal(sResult, SaslResult(New BoshTestClient(sSid), "romeo@example.com", "null", sRid))
+    End Sub
+
+    <Fact>
+    Public Sub ExpiredMailboxTokenFailsAndIsCleared()
+        Dim oMailbox As New Mailbox With {.MailboxName = "romeo", .Postoffice = "example.com"}
+        oMailbox.SetMailboxStringValue("XMPPValidationSID", "token1")
+        oMailbox.SetMailboxStringValue("XMPPValidationTime", CStr(CLng((Date.UtcNow - New Date(1970, 1, 1)).TotalSeconds) - 3700))
+        Assert.Equal("failure", SaslResult(New BoshTestClient("token1"), "romeo@example.com", "null", "7"))
+        Assert.Equal("", oMailbox.GetMailboxStringValue("XMPPValidationSID", "unset", True))
+    End Sub
+
+    <Fact>
+    Public Sub ForeignUserLogsInOnlyOverBoshAndOnlyWhenListed()
+        BoshTestClient.Connect("tybalt@other.example", "princeofcats", "street")
+        Assert.Equal("failure", SaslResult(New BoshTestClient, "mercutio@other.example", "princeofcats"))
+        Using oClient As New XmppTestClient
+            oClient.OpenStream()
+            Assert.StartsWith("<failure", oClient.LoginPlain("tybalt@other.example", "princeofcats"))
+        End Using
+    End Sub
+End Class
