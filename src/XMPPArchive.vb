@@ -200,7 +200,7 @@ Public Class XMPPArchive
                                             sResponse += "</result>"
                                             sResponse += "</message>"
                                             i += 1
-                                            If i > iMax Then
+                                            If iMax > 0 AndAlso i >= iMax Then
                                                 oXMPPRequest.oXMPPStream.User.CurrentSearchResults.iLast = (i - 1)
                                                 Exit For
                                             End If

@@ -83,9 +83,13 @@ Public Class XmppTestClient
     ''' The text of an element given as XML.
     ''' </summary>
     Public Shared Function TextOf(ByVal sElement As String) As String
+        Return Parse(sElement).InnerText
+    End Function
+
+    Public Shared Function Parse(ByVal sElement As String) As Xml.XmlElement
         Dim oDoc As New Xml.XmlDocument
         oDoc.LoadXml(sElement)
-        Return oDoc.DocumentElement.InnerText
+        Return oDoc.DocumentElement
     End Function
 
     Public Shared Function BindRequest(ByVal sResource As String) As String
