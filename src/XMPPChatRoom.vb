@@ -154,7 +154,7 @@ Public Class XMPPChatRoom
                 ' occupant passes this test.
                 If (bIsSelfOnly = False) Or (bIsSelfOnly And occupant.Value.OccupantAlias = oNewOccupant.OccupantAlias) Then
                     Dim sOccupantRoomJID As String = OccupantRoomJID(oXMPPStream, occupant.Value.OccupantAlias)
-                    WriteOccupantPresence(occupant.Value, sOccupantRoomJID, oNewOccupant.OccupantStreamJID)
+                    oOccupantStream.SendToClient(WriteOccupantPresence(occupant.Value, sOccupantRoomJID, oNewOccupant.OccupantStreamJID), True, True)
                 End If
             Next
         End If
