@@ -43,4 +43,11 @@ Public Class XMPPAuthTests
             Assert.StartsWith(sResult, oClient.ReadSaslResult())
         End Using
     End Sub
+
+    <Fact>
+    Public Sub DigestResponseMatchesTheExampleOfRfc2831()
+        Dim oProcessor As New MD5Processor("chris", "secret", "elwood.innosoft.com", "OA6MG9tEQGm2hh", "OA6MHXh6VqTrRk", "auth", "imap/elwood.innosoft.com", Nothing)
+        Assert.Equal("d388dad90d4bbd760a152321f2143af7", oProcessor.GetResponse())
+        Assert.Equal("ea40f60335c427b5527b84dbabcdfffd", oProcessor.GetFinalResponse())
+    End Sub
 End Class

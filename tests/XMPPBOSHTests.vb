@@ -3,6 +3,10 @@ Imports Xunit
 
 Public Class XMPPBOSHTests
 
+    Public Sub New()
+        TestService.EnsureStarted()
+    End Sub
+
     Private Shared Function SaslResult(ByVal oClient As BoshTestClient, ByVal sLogin As String, ByVal sPassword As String, Optional ByVal sRid As String = "1") As String
         If oClient.Sid Is Nothing Then
             oClient.Post("")
@@ -30,13 +34,15 @@ Public Class XMPPBOSHTests
         Assert.Equal(sResult, SaslResult(New BoshTestClient(sSid), "romeo@example.com", "null", sRid))
     End Sub
 
-    <Fact>
-    Public Sub ExpiredMailboxTokenFailsAndIsCleared()
+    <Theory>
+    <InlineData(3700, "")>
+    <InlineData(60, "token60")>
+    Public Sub MailboxTokenWithoutRidFailsAndIsClearedOnlyOnceExpired(ByVal iAge As Integer, ByVal sLeft As String)
         Dim oMailbox As New Mailbox With {.MailboxName = "romeo", .Postoffice = "example.com"}
-        oMailbox.SetMailboxStringValue("XMPPValidationSID", "token1")
-        oMailbox.SetMailboxStringValue("XMPPValidationTime", CStr(CLng((Date.UtcNow - New Date(1970, 1, 1)).TotalSeconds) - 3700))
-        Assert.Equal("failure", SaslResult(New BoshTestClient("token1"), "romeo@example.com", "null", "7"))
-        Assert.Equal("", oMailbox.GetMailboxStringValue("XMPPValidationSID", "unset", True))
+        oMailbox.SetMailboxStringValue("XMPPValidationSID", "token" & iAge)
+        oMailbox.SetMailboxStringValue("XMPPValidationTime", CStr(CLng((Date.UtcNow - New Date(1970, 1, 1)).TotalSeconds) - iAge))
+        Assert.Equal("failure", SaslResult(New BoshTestClient("token" & iAge), "romeo@example.com", "null", "7"))
+        Assert.Equal(sLeft, oMailbox.GetMailboxStringValue("XMPPValidationSID", "unset", True))
     End Sub
 
     <Fact>
