@@ -60,7 +60,8 @@ Public Class XMPPUser
     ''' <summary>
     ''' CylaTia: checks Password against the mailbox's stored password, or, with
     ''' bRetrievePassword, fetches that password into Password. External: asks the sign-in
-    ''' service of the foreign domain. Sets bAuthenticated.
+    ''' service of the foreign domain. Sets bAuthenticated. bForeignDomain tells the caller's
+    ''' parse result; the provider alone decides here.
     ''' </summary>
     Public Function Authenticate(ByVal bRetrievePassword As Boolean, ByVal eProvider As AuthenticationProvider, ByVal bForeignDomain As Boolean) As Boolean
         If eProvider = AuthenticationProvider.External Then
