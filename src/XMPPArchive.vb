@@ -243,8 +243,8 @@ Public Class XMPPArchive
                             sResponse += XMPPRequest.EndResponseHeader("iq")
                         End If
                     End If
-                Case "result"
-                    ' A result request comes in, we respond by getting the server prefs.
+                Case "get"
+                    ' A get request asks for the search form; a result needs no answer.
 
                     sResponse += XMPPRequest.BeginResponseHeader("iq", sId, "result", "", "", "")
                     sResponse += "<query xmlns='" + PrimaryNameSpace + "'>"

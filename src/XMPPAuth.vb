@@ -28,7 +28,7 @@ Public Class XMPPAuth
                 Dim oBosh As XMPPBOSH = Nothing
                 Dim iRes As XMPPBOSH.BOSHAuthResult = oRequest.RegisterAuthenticatedBOSHUser(oBosh, SessionId, XMPPBOSH.AuthenticationMethods.SASL, oUser, "")
 
-                SetStreamUser = oBosh IsNot Nothing
+                Return oBosh IsNot Nothing
             Else
                 If oRequest.oXMPPStream.User Is Nothing Then
                     oRequest.oXMPPStream.User = oUser
@@ -46,8 +46,8 @@ Public Class XMPPAuth
         ' Match every instance of tag="data" or tag=data in the input
         Dim oMatches As System.Text.RegularExpressions.MatchCollection = oRegExpr.Matches([sInput])
         For Each omatch As System.Text.RegularExpressions.Match In oMatches
-            ' Add the matched tag and its data to the dictionary
-            args.Add(omatch.Groups("tag").Value, omatch.Groups("data").Value)
+            ' Set the matched tag to its data; a repeated tag keeps its last data
+            args(omatch.Groups("tag").Value) = omatch.Groups("data").Value
         Next omatch
         ' return the filled dictionary
         Return args
@@ -72,11 +72,14 @@ Public Class XMPPAuth
                 Dim sInitialText, enc64, sSid, sOrigen, sNonce, sResponse, sRSPResponse As String
                 sSid = XMPPRequest.GetAttribute(AuthNode.ParentNode, "sid")
                 ' Challenge dependes on domain      
-                sOrigen = "392616736"
+                ' A fresh random nonce for each challenge, so that a response to an earlier one fails
+                Dim oNonceBytes(15) As Byte
+                System.Security.Cryptography.RandomNumberGenerator.Create().GetBytes(oNonceBytes)
+                sOrigen = BitConverter.ToString(oNonceBytes).Replace("-", "").ToLower()
                 sNonce = GetDigestRealm(oXMPPStream)
                 sResponse = ""
                 sRSPResponse = ""
-                oChallenge = New SaslChallenge("md5-sess", "utf-8", sOrigen, "auth", sNonce) 'Datos estaticos
+                oChallenge = New SaslChallenge("md5-sess", "utf-8", sOrigen, "auth", sNonce)
                 sInitialText = [String].Format("realm=""{0}"",nonce=""{1}"",qop=""{2}"",charset={3},algorithm={4}", oChallenge.Realm, oChallenge.Nonce, oChallenge.Qop, oChallenge.Charset, oChallenge.Algorithm)
                 enc64 = System.Convert.ToBase64String(System.Text.Encoding.UTF8.GetBytes(sInitialText))
 
@@ -94,6 +97,12 @@ Public Class XMPPAuth
 
                     ' Get Response for server
                     Dim req As Dictionary(Of String, String) = SplitArgs(sChallResponse)
+                    ' A response that lacks a field that the digest needs fails
+                    For Each sField As String In {"username", "nc", "nonce", "cnonce", "qop", "response"}
+                        If Not req.ContainsKey(sField) Then
+                            Return False
+                        End If
+                    Next
 
                     ' Send Response to server
                     ' Parse client response
@@ -124,9 +133,9 @@ Public Class XMPPAuth
                             If oUserCandidate.Authenticate(True, XMPPUser.AuthenticationProvider.CylaTia, False) Then
                                 Dim oMD5Proc As MD5Processor = New MD5Processor(oUserCandidate.Login, oUserCandidate.Password, RESP.Realm, RESP.Nonce, RESP.CNonce, RESP.QOP, RESP.DigestURI, RESP.Authzid)
 
-                                ' Validate password
+                                ' Validate the nonce that was issued, and the password
                                 Dim autResp As String = oMD5Proc.GetResponse()
-                                oUserCandidate.bAuthenticated = autResp = RESP.Response
+                                oUserCandidate.bAuthenticated = RESP.Nonce = oChallenge.Nonce AndAlso autResp = RESP.Response
 
                                 If oUserCandidate.bAuthenticated Then
                                     ' Send proof response
@@ -172,8 +181,10 @@ Public Class XMPPAuth
             Dim oCurrentUser As New XMPPUser()
             Dim sEncodedAuth As String = AuthNode.InnerText
             Dim decbuff As Byte() = System.Convert.FromBase64String(sEncodedAuth)
-            Dim sAuth As String = System.Text.Encoding.ASCII.GetString(decbuff)
+            Dim sAuth As String = System.Text.Encoding.UTF8.GetString(decbuff)
             Dim sAuthArray() As String = sAuth.Split(ControlChars.NullChar)
+            ' A payload with fewer than two NULs gets its missing parts as Nothing, and fails below
+            ReDim Preserve sAuthArray(Math.Max(sAuthArray.Length - 1, 2))
             ' There may be some tests we need to do on the domain.
             ' See if there is an HTTP bind and then match the login to the login domain.
             Dim sSid, CurRid As String

@@ -4,10 +4,10 @@ Public Class XMPPBind
 
     ''' <summary>
     ''' Looks up the session file for the client's SID first. If none is found, it falls back to
-    ''' the mailbox settings of the user found by JID. Success needs both SID and RID to match
-    ''' the stored token. A mismatch or no user gives Expired, and a stored token missing its
-    ''' SID or RID gives Failure. oValidationUser is replaced whenever a proxy user is looked
-    ''' up.
+    ''' the mailbox settings of the user found by JID, whose token holds no RID, so the client's
+    ''' stands in for it. Success needs both SID and RID to match the stored token. A mismatch or
+    ''' no user gives Expired, and a stored token missing its SID or RID, or an expired mailbox
+    ''' token, gives Failure. oValidationUser is replaced whenever a proxy user is looked up.
     ''' </summary>
     Public Shared Function IsAuthorized(ByRef oValidationUser As XMPPUser, oClientPreAuth As PreBindDetails) As AuthResult
         Dim oResult As AuthResult = AuthResult.Expired
@@ -30,6 +30,9 @@ Public Class XMPPBind
                     'this will be a full SID not the indexed SID which exists within the Request
                     If oValidationUser IsNot Nothing Then
                         oPreAuthSID = GetAuthSessionID(oValidationUser.UserName, oValidationUser.AccountName)
+                        If oPreAuthSID IsNot Nothing Then
+                            oPreAuthSID.RId = oClientPreAuth.RId
+                        End If
                     End If
                 Else
                     oResult = AuthResult.Failure
@@ -152,8 +155,7 @@ Public Class XMPPBind
                 'If the token has been set, check that it is still within the 
                 'default TTL of 60 minutes
                 If Not String.IsNullOrEmpty(sTime) Then
-                    ' The details are built before the expiry test, so an expired token is
-                    ' still returned here; expiry only clears the stored SID.
+                    ' The details are built before the expiry test, which drops them again.
                     oAuthData = New PreBindDetails
                     oAuthData.SId = oMailbox.GetMailboxStringValue("XMPPValidationSID", "", True)
                     oAuthData.Mailbox = oMailbox.MailboxName
@@ -172,6 +174,7 @@ Public Class XMPPBind
                 If bHasExpired Then
                     XMPPStream.LogActivity("XMPP Pre-Authentication Token has expired (and will be cleared)", Nothing, "", Nothing)
                     oMailbox.SetMailboxStringValue("XMPPValidationSID", "")
+                    oAuthData = Nothing
                 End If
             Else
                 XMPPStream.LogActivity("XMPP Pre-Authentication Token does not exist (because it was either not set or was expired)", Nothing, "", Nothing)

@@ -114,9 +114,10 @@ Public Class XMPPChatRoom
         '' Remove an Occupant from the Room
         Dim oRtn As Boolean
         Try
-            ' Dictionary.Remove does not throw on a missing key, so True is also returned when
-            ' nothing was removed; False comes only from an exception, such as a Nothing key.
-            Occupants.Remove(sOccupantJID)
+            ' The key is lowercased, as AddOccupant stores it. Dictionary.Remove does not throw on
+            ' a missing key, so True is also returned when nothing was removed; False comes only
+            ' from an exception, such as a Nothing key.
+            Occupants.Remove(sOccupantJID.ToLower)
             oRtn = True
         Catch ex As System.Exception
             oRtn = False
@@ -322,8 +323,8 @@ Public Class XMPPOrganization
         Return Rtn
     End Function
     Public Function AddRoom(ByVal sRoom As String, ByVal oRoom As XMPPChatRoom) As Boolean
-        '' Add a Room into an Organization
-        Rooms.Add(sRoom, oRoom)
+        '' Add a Room into an Organization, once its rooms are loaded, under the lowercased node
+        GetRooms().Add(sRoom.ToLower, oRoom)
         Return True
     End Function
     Public Function GetRooms() As XMPPChatRoomCollection
@@ -371,7 +372,7 @@ Public Class XMPPOrganization
                 End If
             End If
         Catch ex As Exception
-
+            Rtn = False
         End Try
         mut.ReleaseMutex()
         Return Rtn

@@ -37,7 +37,7 @@ Public Class XMPPTransferIBB
    End If
 
   Else
-   sResponse = XMPPRequest.IQStanzaResponse(oFileNode.ParentNode, sId, "result", Nothing, Nothing, Nothing)
+   sResponse = XMPPRequest.IQStanzaResponse(Nothing, sId, "result", Nothing, Nothing, Nothing)
   End If
   Return sResponse
  End Function

@@ -60,8 +60,9 @@ Public Class XMPPArchiveTests
     End Sub
 
     <Fact>
-    Public Sub DiscoListsTheArchiveAndPrefsAreNotImplemented()
+    Public Sub DiscoListsTheArchiveGetGivesTheFormAndPrefsAreNotImplemented()
         Using oRomeo As XmppTestClient = XmppTestClient.Connect("romeo", "montague", "disco")
+            Assert.Contains("var='with'", oRomeo.Ask("<iq type='get' id='f1'><query xmlns='urn:xmpp:mam:2'/></iq>", "id='f1'"))
             Assert.Contains("var='urn:xmpp:mam:2'", oRomeo.Ask("<iq type='get' id='d1' to='example.com'><query xmlns='http://jabber.org/protocol/disco#info'/></iq>", "id='d1'"))
             Dim sPrefs As String = oRomeo.Ask("<iq type='set' id='p1'><query xmlns='urn:xmpp:mam:2'><prefs default='roster'/></query></iq>", "id='p1'")
             Assert.Contains("type='error'", sPrefs)

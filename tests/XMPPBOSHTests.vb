@@ -20,6 +20,7 @@ Public Class XMPPBOSHTests
         Dim oStream As XMPPStream = XMPPStream.GetResourceStream("romeo@example.com/bosh")
         Assert.True(oStream.bActAsSurrogateForDiscoveryResult)
         Assert.Equal("failure", SaslResult(New BoshTestClient, "romeo", "wrong"))
+        Assert.Contains("<failure", New BoshTestClient().Post(XmppTestClient.PlainAuth("romeo", "montague")).InnerXml)
     End Sub
 
     <Theory>
@@ -34,14 +35,18 @@ Public Class XMPPBOSHTests
         Assert.Equal(sResult, SaslResult(New BoshTestClient(sSid), "romeo@example.com", "null", sRid))
     End Sub
 
+    ''' <summary>
+    ''' The mailbox token holds no RID: its SID and its age decide.
+    ''' </summary>
     <Theory>
-    <InlineData(3700, "")>
-    <InlineData(60, "token60")>
-    Public Sub MailboxTokenWithoutRidFailsAndIsClearedOnlyOnceExpired(ByVal iAge As Integer, ByVal sLeft As String)
+    <InlineData(3700, "token3700", "failure", "")>
+    <InlineData(60, "token60", "success", "token60")>
+    <InlineData(60, "other60", "failure", "token60")>
+    Public Sub MailboxTokenLogsInItsSessionUntilItExpires(ByVal iAge As Integer, ByVal sSid As String, ByVal sResult As String, ByVal sLeft As String)
         Dim oMailbox As New Mailbox With {.MailboxName = "romeo", .Postoffice = "example.com"}
         oMailbox.SetMailboxStringValue("XMPPValidationSID", "token" & iAge)
         oMailbox.SetMailboxStringValue("XMPPValidationTime", CStr(CLng((Date.UtcNow - New Date(1970, 1, 1)).TotalSeconds) - iAge))
-        Assert.Equal("failure", SaslResult(New BoshTestClient("token" & iAge), "romeo@example.com", "null", "7"))
+        Assert.Equal(sResult, SaslResult(New BoshTestClient(sSid), "romeo@example.com", "null", "7"))
         Assert.Equal(sLeft, oMailbox.GetMailboxStringValue("XMPPValidationSID", "unset", True))
     End Sub
 

@@ -38,4 +38,15 @@ Public Class XMPPChatRoomTests
             Assert.Contains("from='nowhere@chat.example.com/rom'", sError)
         End Using
     End Sub
+
+    <Fact>
+    Public Sub OccupantsAndRoomsAreKeptUnderLowercasedKeys()
+        Dim oRoom As New XMPPChatRoom("Garden", "Garden")
+        oRoom.AddOccupant("Romeo@Example.com/Muc", "rom")
+        Assert.True(oRoom.RemoveOccupant("Romeo@Example.com/Muc"))
+        Assert.Empty(oRoom.Occupants)
+        Dim oOrganization As New XMPPOrganization("example.com")
+        oOrganization.AddRoom("Garden", oRoom)
+        Assert.Same(oRoom, oOrganization.GetRoom("garden"))
+    End Sub
 End Class

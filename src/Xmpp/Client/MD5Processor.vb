@@ -80,9 +80,8 @@ Namespace Xmpp.Client
                 sb.Append(m_realm)
                 sb.Append(":")
                 sb.Append(m_password)
-                ' Text is ASCII-encoded, so non-ASCII characters in the user name, realm or
-                ' password hash as "?".
-                X = MD5.ComputeHash(AE.GetBytes(sb.ToString()))
+                ' The user name, realm and password are hashed as UTF-8, as is the authzid below.
+                X = MD5.ComputeHash(ENC.GetBytes(sb.ToString()))
 
                 sb.Remove(0, sb.Length)
                 sb.Append(":")
@@ -102,7 +101,7 @@ Namespace Xmpp.Client
                 ' ":nonce:cnonce[:authzid]".
                 a1Hash.Write(X, 0, 16)
 
-                Dim bb As Byte() = AE.GetBytes(A1)
+                Dim bb As Byte() = ENC.GetBytes(A1)
                 a1Hash.Write(bb, 0, bb.Length)
 
                 ' ComputeHash reads from the current position, so without rewinding it would hash

@@ -15,7 +15,7 @@ Namespace Xmpp.Client
         ''' <summary>
         ''' Maps each private instance field, with its underscores trimmed, to its FieldInfo.
         ''' Challenge attribute names must match these keys exactly, case included, so renaming a
-        ''' field changes what Parse accepts.
+        ''' field changes what Parse sets.
         ''' </summary>
         Shared Sub New()
             For Each field As System.Reflection.FieldInfo In GetType(CylaTia.Services.XMPP.Xmpp.Client.SaslChallenge).GetFields(Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic)
@@ -38,14 +38,15 @@ Namespace Xmpp.Client
         Private Sub New(rawDecodedText As String)
             _rawDecodedText = rawDecodedText
 
-            ' Each comma-separated item must be name=value. An unknown name or an item without "="
-            ' throws, and any text after a second "=" is dropped.
-            For Each item As String In rawDecodedText.Split(New Char() {","c})
-                Dim attr() As String = item.Split(New Char() {"="c})
-                Dim attrName As String = attr(0)
+            ' Each item is name=value or name="value", read as a digest response is; a quoted value
+            ' may hold commas, and a name that has no field here, such as stale, is skipped.
+            For Each attr As KeyValuePair(Of String, String) In XMPPAuth.SplitArgs(rawDecodedText)
+                Dim field As System.Reflection.FieldInfo = Nothing
 
                 ' set the appropriate private field
-                _fields(attrName).SetValue(Me, attr(1).Trim(New Char() {""""c}))
+                If _fields.TryGetValue(attr.Key, field) Then
+                    field.SetValue(Me, attr.Value)
+                End If
             Next
 
         End Sub
@@ -87,12 +88,12 @@ Namespace Xmpp.Client
         End Property
 
         ''' <summary>
-        ''' Invalid Base64 throws FormatException. Bytes above 127 decode to "?" under ASCII.
+        ''' Invalid Base64 throws FormatException. The text is read as UTF-8.
         ''' </summary>
         Public Shared Function Parse(ByVal encodedChallenge As String) As SaslChallenge
             ' convert input
             Dim rawData As Byte() = Convert.FromBase64String(encodedChallenge)
-            Dim rawDecodedText As String = System.Text.Encoding.ASCII.GetString(rawData)
+            Dim rawDecodedText As String = System.Text.Encoding.UTF8.GetString(rawData)
 
             Return New SaslChallenge(rawDecodedText)
         End Function
