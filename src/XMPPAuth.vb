@@ -150,7 +150,7 @@ Public Class XMPPAuth
                                         sResponse = oXMPPStream.CurrentStanza
                                         AuthenticateMD5 = True
                                     Else
-                                        AuthenticateMD5 = False
+                                        Return False
                                     End If
 
                                     Return SetStreamUser(oRequest, oUserCandidate, sSid)

@@ -230,6 +230,11 @@ Friend Class XMPPTransfer
         buffer = binaryReader.ReadBytes(iContentLength)
         File.WriteAllBytes(sFile, buffer)
        End Using
+      ElseIf iContentLength < 0 Then
+       ' A chunked body has no length: copy it to its end
+       Using oFileStream As FileStream = File.Create(sFile)
+        oRequest.InputStream.CopyTo(oFileStream)
+       End Using
       End If
 
       oResponse.StatusCode = 201

@@ -34,7 +34,12 @@ Namespace Xmpp.Client
 
         End Sub
 
-        Private Shared ReadOnly MD5 As New MD5CryptoServiceProvider()
+        ' A new hash object for each use, as threads can't share one
+        Private Shared ReadOnly Property MD5 As MD5CryptoServiceProvider
+            Get
+                Return New MD5CryptoServiceProvider()
+            End Get
+        End Property
         Private Shared ReadOnly ENC As System.Text.Encoding = System.Text.Encoding.UTF8
 
         ''' <summary>
