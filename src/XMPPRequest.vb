@@ -228,7 +228,7 @@ Public Class XMPPRequest
         End If
         SyncLock oRoom
             If GetAttribute(oPresence, "type") = "unavailable" Then
-                oRoom.RemoveOccupant(sJID.ToLower())
+                oRoom.RemoveOccupant(sJID)
             Else
                 Dim oOccupant As XMPPChatRoomOccupant = oRoom.AddOccupantByPresence(sJID, sTo)
                 oRoom.SendRoomOccupantsPresenceToOccupant(oXMPPStream, oOccupant)
