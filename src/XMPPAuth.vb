@@ -39,12 +39,12 @@ Public Class XMPPAuth
         Return oUser.bAuthenticated
     End Function
 
-    Public Shared Function SplitArgs(ByVal [sInput] As String) As Dictionary(Of String, String)
+    Public Shared Function SplitArgs(ByVal sInput As String) As Dictionary(Of String, String)
         Dim args As Dictionary(Of String, String) = New Dictionary(Of String, String)()
         Dim oRegExpr As New System.Text.RegularExpressions.Regex("(?<tag>[^= \t\r\n]+)=(?:(?<data>[^,"" \t\r\n]+)|(?:""(?<data>[^""]*)"")),?" _
                                                                  , System.Text.RegularExpressions.RegexOptions.ExplicitCapture Or System.Text.RegularExpressions.RegexOptions.Compiled)
         ' Match every instance of tag="data" or tag=data in the input
-        Dim oMatches As System.Text.RegularExpressions.MatchCollection = oRegExpr.Matches([sInput])
+        Dim oMatches As System.Text.RegularExpressions.MatchCollection = oRegExpr.Matches(sInput)
         For Each omatch As System.Text.RegularExpressions.Match In oMatches
             ' Set the matched tag to its data; a repeated tag keeps its last data
             args(omatch.Groups("tag").Value) = omatch.Groups("data").Value
@@ -53,7 +53,7 @@ Public Class XMPPAuth
         Return args
     End Function
 
-    Private Shared Function GetDigestRealm(ByRef oXMPPStream As Object) As String
+    Private Shared Function GetDigestRealm(ByRef oXMPPStream As XMPPStream) As String
         Dim sRealm As String = ""
         If oXMPPStream IsNot Nothing Then
             sRealm = oXMPPStream.Domain
@@ -69,18 +69,17 @@ Public Class XMPPAuth
             If UserHasAuthenticated(oRequest.oXMPPStream) = False Then
 
                 Dim oChallenge As SaslChallenge
-                Dim sInitialText, enc64, sSid, sOrigen, sNonce, sResponse, sRSPResponse As String
+                Dim sInitialText, enc64, sSid, sNonce, sRealm, sRSPResponse As String
                 sSid = XMPPRequest.GetAttribute(AuthNode.ParentNode, "sid")
-                ' Challenge dependes on domain      
+                ' The challenge depends on the domain (its realm)
                 ' A fresh random nonce for each challenge, so that a response to an earlier one fails
                 Dim oNonceBytes(15) As Byte
                 System.Security.Cryptography.RandomNumberGenerator.Create().GetBytes(oNonceBytes)
-                sOrigen = BitConverter.ToString(oNonceBytes).Replace("-", "").ToLower()
-                sNonce = GetDigestRealm(oXMPPStream)
-                sResponse = ""
+                sNonce = BitConverter.ToString(oNonceBytes).Replace("-", "").ToLower()
+                sRealm = GetDigestRealm(oXMPPStream)
                 sRSPResponse = ""
-                oChallenge = New SaslChallenge("md5-sess", "utf-8", sOrigen, "auth", sNonce)
-                sInitialText = [String].Format("realm=""{0}"",nonce=""{1}"",qop=""{2}"",charset={3},algorithm={4}", oChallenge.Realm, oChallenge.Nonce, oChallenge.Qop, oChallenge.Charset, oChallenge.Algorithm)
+                oChallenge = New SaslChallenge("md5-sess", "utf-8", sNonce, "auth", sRealm)
+                sInitialText = String.Format("realm=""{0}"",nonce=""{1}"",qop=""{2}"",charset={3},algorithm={4}", oChallenge.Realm, oChallenge.Nonce, oChallenge.Qop, oChallenge.Charset, oChallenge.Algorithm)
                 enc64 = System.Convert.ToBase64String(System.Text.Encoding.UTF8.GetBytes(sInitialText))
 
                 ' send encoded text
@@ -88,11 +87,11 @@ Public Class XMPPAuth
                 oRequest.SendToClient(sSend)
 
                 If (oXMPPStream.ReadCompleteStanza = XMPPStream.StanzaState.Complete) Then
-                    Dim sInitResponse As New Xml.XmlDocument()
-                    sInitResponse.XmlResolver = Nothing
-                    sInitResponse.LoadXml(oXMPPStream.CurrentStanza)
+                    Dim oInitResponse As New Xml.XmlDocument()
+                    oInitResponse.XmlResolver = Nothing
+                    oInitResponse.LoadXml(oXMPPStream.CurrentStanza)
                     Dim encoded64response, sChallResponse As String
-                    encoded64response = sInitResponse.DocumentElement.InnerText
+                    encoded64response = oInitResponse.DocumentElement.InnerText
                     sChallResponse = System.Text.Encoding.UTF8.GetString(System.Convert.FromBase64String(encoded64response))
 
                     ' Get Response for server
@@ -119,9 +118,9 @@ Public Class XMPPAuth
                     ' Perform authentication
                     Dim oUserCandidate As New XMPPUser()
                     oUserCandidate.Login = RESP.UserName
-                    oUserCandidate.Domain = sNonce
+                    oUserCandidate.Domain = sRealm
 
-                    Select Case oUserCandidate.ParseLogin(sNonce, False)
+                    Select Case oUserCandidate.ParseLogin(sRealm, False)
                         Case XMPPUser.LoginParseResult.Failure
                             Return False
                         Case Else
@@ -140,16 +139,13 @@ Public Class XMPPAuth
                                 If oUserCandidate.bAuthenticated Then
                                     ' Send proof response
                                     sRSPResponse = oMD5Proc.GetFinalResponse()
-                                    Dim data As String = [String].Format("rspauth={0}", sRSPResponse)
+                                    Dim data As String = String.Format("rspauth={0}", sRSPResponse)
                                     Dim bytes As Byte() = System.Text.Encoding.UTF8.GetBytes(data)
                                     enc64 = System.Convert.ToBase64String(bytes)
                                     sSend = "<challenge xmlns='urn:ietf:params:xml:ns:xmpp-sasl'>" + enc64 + "</challenge>"
                                     oXMPPStream.SendToClient(sSend, True, True)
 
-                                    If (oXMPPStream.ReadCompleteStanza = XMPPStream.StanzaState.Complete) Then
-                                        sResponse = oXMPPStream.CurrentStanza
-                                        AuthenticateMD5 = True
-                                    Else
+                                    If oXMPPStream.ReadCompleteStanza <> XMPPStream.StanzaState.Complete Then
                                         Return False
                                     End If
 
@@ -220,7 +216,7 @@ Public Class XMPPAuth
                         If String.IsNullOrEmpty(oCurrentUser.ResourceIdentity) = False Then
                             Dim sResParts As String()
 
-                            sResParts = oCurrentUser.ResourceIdentity.Split(CChar("@"))
+                            sResParts = oCurrentUser.ResourceIdentity.Split("@"c)
                             If sResParts.Length = 2 Then
                                 sDomain = sResParts(1)
                             End If
