@@ -175,11 +175,6 @@ Namespace Xmpp.Client
             Return True
         End Function
 
-        Private Shared Function InlineAssignHelper(Of T)(ByRef target As T, ByVal value As T) As T
-            target = value
-            Return value
-        End Function
-
         Protected Shared Function HexString(buf As Byte()) As String
             Dim strBuilder As StringBuilder = New StringBuilder()
             For Each b As Byte In buf

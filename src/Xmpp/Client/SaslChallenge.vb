@@ -18,7 +18,7 @@ Namespace Xmpp.Client
         ''' field changes what Parse sets.
         ''' </summary>
         Shared Sub New()
-            For Each field As System.Reflection.FieldInfo In GetType(CylaTia.Services.XMPP.Xmpp.Client.SaslChallenge).GetFields(Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic)
+            For Each field As System.Reflection.FieldInfo In GetType(SaslChallenge).GetFields(Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic)
                 Dim name As String = field.Name.Trim(New Char() {"_"c})
                 _fields(name) = field
             Next
