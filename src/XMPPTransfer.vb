@@ -14,12 +14,12 @@ Friend Class XMPPTransfer
 
   Public Shared Function ParseQueryString(uri As Uri) As Dictionary(Of String, String)
    Dim match As Match = _regex.Match(uri.PathAndQuery)
-   Dim paramaters As Dictionary(Of String, String) = New Dictionary(Of String, String)()
+   Dim parameters As Dictionary(Of String, String) = New Dictionary(Of String, String)()
    While match.Success
-    paramaters.Add(match.Groups(1).Value, match.Groups(2).Value)
+    parameters.Add(match.Groups(1).Value, match.Groups(2).Value)
     match = match.NextMatch()
    End While
-   Return paramaters
+   Return parameters
   End Function
  End Class
 
@@ -27,12 +27,12 @@ Friend Class XMPPTransfer
   Return "--" & [ctype].Split(New Char() {";"c})(1).Split(New Char() {"="c})(1)
  End Function
 
- Private Shared Sub SaveFile(enc As Encoding, boundary As [String], input As Stream)
-  Dim boundaryBytes As [Byte]() = enc.GetBytes(boundary)
+ Private Shared Sub SaveFile(enc As Encoding, boundary As String, input As Stream)
+  Dim boundaryBytes As Byte() = enc.GetBytes(boundary)
   Dim boundaryLen As Integer = boundaryBytes.Length
 
   Using output As New FileStream("data", FileMode.Create, FileAccess.Write)
-   Dim buffer As [Byte]() = New [Byte](1023) {}
+   Dim buffer As Byte() = New Byte(1023) {}
    Dim len As Integer = input.Read(buffer, 0, 1024)
    Dim startPos As Integer = -1
 
@@ -96,7 +96,7 @@ Friend Class XMPPTransfer
   End Using
  End Sub
 
- Private Shared Function IndexOf(buffer As [Byte](), len As Integer, boundaryBytes As [Byte]()) As Integer
+ Private Shared Function IndexOf(buffer As Byte(), len As Integer, boundaryBytes As Byte()) As Integer
   For i As Integer = 0 To len - boundaryBytes.Length
    Dim match As Boolean = True
    Dim j As Integer = 0
@@ -111,7 +111,7 @@ Friend Class XMPPTransfer
   Return -1
  End Function
 
- Public Shared Function GetFilePath(sRelativePath As String, Optional oUser As XMPPUser = Nothing)
+ Public Shared Function GetFilePath(sRelativePath As String, Optional oUser As XMPPUser = Nothing) As String
   Dim sMailRoot As String
   sMailRoot = modConfig.GetMailRoot
   Dim sTargetPath As String
@@ -137,8 +137,6 @@ Friend Class XMPPTransfer
  Public Shared Function GetPhysicalPath(ByRef sTargetPath As String, oURI As Uri, Optional oUser As XMPPUser = Nothing) As Boolean
   Dim sFilePath As String
   sFilePath = Uri.UnescapeDataString(oURI.AbsolutePath.Replace("/http-bind/storage/", "/").Replace("/", "\"))
-  Dim sWebRoot As String
-  sWebRoot = ""
   If Not String.IsNullOrEmpty(sFilePath) AndAlso Not sFilePath.Contains("..") Then
    sTargetPath = GetFilePath(sFilePath, oUser)
    Return True
@@ -161,12 +159,12 @@ Friend Class XMPPTransfer
     Dim oEncoding As Encoding = System.Text.Encoding.GetEncoding("iso-8859-1")
     Dim usernamePassword As String = oEncoding.GetString(Convert.FromBase64String(encodedUsernamePassword))
 
-    Dim seperatorIndex As Int32 = usernamePassword.IndexOf(":"c)
+    Dim separatorIndex As Int32 = usernamePassword.IndexOf(":"c)
 
     Dim oTestUser As XMPPUser
     oTestUser = New XMPPUser()
-    oTestUser.Login = usernamePassword.Substring(0, seperatorIndex)
-    oTestUser.Password = usernamePassword.Substring(seperatorIndex + 1)
+    oTestUser.Login = usernamePassword.Substring(0, separatorIndex)
+    oTestUser.Password = usernamePassword.Substring(separatorIndex + 1)
     Dim bStripOffDomain As Boolean = True
 
     Dim oParseResult As XMPPUser.LoginParseResult

@@ -28,8 +28,6 @@ Public Class XMPPTransferIBB
    oXMPPStream.FileTransfer.IsOpen = True
    oXMPPStream.FileTransfer.TargetStream = XMPPStream.GetResourceStream(oXMPPStream.FileTransfer.RecipientJID)
    If oXMPPStream.FileTransfer.TargetStream.bActAsSurrogateForDiscoveryResult Then
-    Dim sMessage As String
-    sMessage = "You are about to receive a file: " & oXMPPStream.FileTransfer.FileName
     sResponse = XMPPRequest.IQStanzaResponse(oFileNode.ParentNode, sId, "result", oXMPPStream.JID(False), Nothing, Nothing)
    Else
     XMPPRequest.ForwardStanza(oFileNode.ParentNode, oXMPPStream.FileTransfer.RecipientJID, oXMPPStream)
