@@ -274,9 +274,7 @@ Public Class XMPPArchive
     ''' <param name="NewLogFileName"></param>
     ''' <param name="sLogLine"></param>
     Public Shared Sub AppendToLogFile(ByVal NewLogFileName As String, ByVal sLogLine As String)
-        Dim oFile As System.IO.StreamWriter = Nothing
-
-        oFile = If(System.IO.File.Exists(NewLogFileName), System.IO.File.AppendText(NewLogFileName), System.IO.File.AppendText(NewLogFileName))
+        Dim oFile As System.IO.StreamWriter = System.IO.File.AppendText(NewLogFileName)
 
         If (Not oFile Is Nothing) Then
             ' Write line to file and flush
