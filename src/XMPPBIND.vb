@@ -161,13 +161,13 @@ Public Class XMPPBind
                     oAuthData.Mailbox = oMailbox.MailboxName
                     oAuthData.Postoffice = oMailbox.Postoffice
                     oAuthData.ValidationTime = sTime
-                    Dim iCurTime As Double = 0
-                    If Double.TryParse(sTime, iCurTime) Then
+                    Dim dTokenTime As Double = 0
+                    If Double.TryParse(sTime, dTokenTime) Then
                         ' The stored time is compared as whole Unix seconds (UTC). For
                         ' example, with a stored value of 1000, a current time of 4600 gives a
                         ' difference of 3600 and is still valid, while 4601 has expired.
                         Dim CNow As Integer = CInt((DateTime.UtcNow - New DateTime(1970, 1, 1, 0, 0, 0)).TotalSeconds)
-                        bHasExpired = (CNow - iCurTime) > iTTL
+                        bHasExpired = (CNow - dTokenTime) > iTTL
                     End If
                 End If
                 'Clean up expired tokens (to avoid re-processing)
